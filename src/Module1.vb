@@ -553,7 +553,7 @@ Module Module1
                 Else
 
                     Dim sTargeturl As String
-                    sTargeturl = "https://license.vendor.example/update_system_info.php"
+                    sTargeturl = My.Settings.UpdateUrl
 
                     ' allow TLS 1.2 in addition to the protocols enabled by default
                     ServicePointManager.SecurityProtocol = ServicePointManager.SecurityProtocol Or SecurityProtocolType.Tls12

@@ -43,6 +43,15 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://license.vendor.example/update_system_info.php")>  _
+        Public ReadOnly Property UpdateUrl() As String
+            Get
+                Return CType(Me("UpdateUrl"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 
