@@ -61,25 +61,22 @@ Public Class MainTests
         Return (text.Length - text.Replace(part, "").Length) \ part.Length
     End Function
 
-    <Fact>
-    Public Sub Windows11BuildGathersThroughPowerShellAndPostsTheRecord()
-        Dim run = RunMain(sampleMachine)
+    ''' <summary>The sample machine, on the given Windows build.</summary>
+    Private Shared Function OnBuild(build As String) As String
+        Return sampleMachine.Replace("BuildNumber=22631", "BuildNumber=" & build)
+    End Function
 
-        Assert.Contains("Detected Windows Build: 22631", run.Output)
-        Assert.Contains("Windows 11 or newer detected", run.Output)
+    <Theory>
+    <InlineData("22631", "Windows 11 or newer detected", Board & " " & Cpu & " NVIDIA GeForce RTX 4070_SDI-8KPRO", "Microsoft Windows 11 Pro")>
+    <InlineData("19045", "Windows 10 or older detected", " ASUSTeK COMPUTER INC_" & vbCrLf & " PRIME Z790-P " & Cpu & " NVIDIA GeForce RTX 4070_SDI-8KPRO", " Microsoft Windows 11 Pro")>
+    Public Sub BuildPicksPowerShellOrWmicAndTheRecordIsPosted(build As String, detected As String, mbVersion As String, osVersion As String)
+        Dim run = RunMain(OnBuild(build))
+
+        Assert.Contains("Detected Windows Build: " & build, run.Output)
+        Assert.Contains(detected, run.Output)
         Dim record = run.Records("001A2B3C4D5E")
-        Assert.Equal(Board & " " & Cpu & " NVIDIA GeForce RTX 4070_SDI-8KPRO", record("mb_version"))
-        Assert.Equal("Microsoft Windows 11 Pro", record("os_version"))
-    End Sub
-
-    <Fact>
-    Public Sub OlderBuildGathersThroughWmic()
-        Dim run = RunMain(sampleMachine.Replace("BuildNumber=22631", "BuildNumber=19045"))
-
-        Assert.Contains("Windows 10 or older detected", run.Output)
-        Dim record = run.Records("001A2B3C4D5E")
-        Assert.Equal(" ASUSTeK COMPUTER INC_" & vbCrLf & " PRIME Z790-P " & Cpu & " NVIDIA GeForce RTX 4070_SDI-8KPRO", record("mb_version"))
-        Assert.Equal(" Microsoft Windows 11 Pro", record("os_version"))
+        Assert.Equal(mbVersion, record("mb_version"))
+        Assert.Equal(osVersion, record("os_version"))
     End Sub
 
     <Theory>
@@ -89,10 +86,7 @@ Public Class MainTests
     <InlineData("19045", "DeckLink 8K Pro" & vbLf & "Win32_PnPEntity|Description=DeckLink Quad HDMI", "SDI-QUAD2")>
     <InlineData("19045", "USB Root Hub", "NO SDI")>
     Public Sub SdiTagFollowsTheFirstDeckLinkGenerationFound(build As String, description As String, tag As String)
-        Dim machine = sampleMachine.Replace("BuildNumber=22631", "BuildNumber=" & build)
-        machine = machine.Replace("Blackmagic Design DeckLink 8K Pro", description)
-
-        Dim run = RunMain(machine)
+        Dim run = RunMain(OnBuild(build).Replace("Blackmagic Design DeckLink 8K Pro", description))
 
         Assert.EndsWith("NVIDIA GeForce RTX 4070_" & tag, run.Records("001A2B3C4D5E")("mb_version"))
     End Sub
@@ -117,9 +111,7 @@ Public Class MainTests
     <InlineData("22631")>
     <InlineData("19045")>
     Public Sub EmptyGetterOutputBecomesBraces(build As String)
-        Dim machine = sampleMachine.Replace("BuildNumber=22631", "BuildNumber=" & build).Replace("Win32_VideoController|Name=NVIDIA GeForce RTX 4070", "")
-
-        Dim run = RunMain(machine)
+        Dim run = RunMain(OnBuild(build).Replace("Win32_VideoController|Name=NVIDIA GeForce RTX 4070", ""))
 
         Assert.EndsWith(Cpu & " {}_SDI-8KPRO", run.Records("001A2B3C4D5E")("mb_version"))
     End Sub
