@@ -109,6 +109,7 @@ Module Module1
         Using sOutput = objProcess.StandardOutput
             dataget = sOutput.ReadToEnd()
         End Using
+        objProcess.Dispose()
 
         System.Console.WriteLine(dataget)
         dataget = dataget.Trim()
@@ -146,6 +147,7 @@ Module Module1
         Using sOutput = objProcess.StandardOutput
             dataget = sOutput.ReadToEnd()
         End Using
+        objProcess.Dispose()
 
         System.Console.WriteLine(dataget)
         dataget = dataget.Trim()
@@ -189,6 +191,7 @@ Module Module1
         Using sOutput = objProcess.StandardOutput
             dataget = sOutput.ReadToEnd()
         End Using
+        objProcess.Dispose()
 
         System.Console.WriteLine(dataget)
         dataget = dataget.Trim()
@@ -217,6 +220,7 @@ Module Module1
         Using sOutput = objProcess.StandardOutput
             dataget = sOutput.ReadToEnd()
         End Using
+        objProcess.Dispose()
 
         System.Console.WriteLine(dataget)
         dataget = dataget.Trim()
@@ -257,6 +261,7 @@ Module Module1
         Using sOutput = objProcess.StandardOutput
             dataget = sOutput.ReadToEnd()
         End Using
+        objProcess.Dispose()
 
         System.Console.WriteLine(dataget)
         dataget = dataget.Trim()
@@ -283,6 +288,7 @@ Module Module1
         Using sOutput = objProcess.StandardOutput
             dataget = sOutput.ReadToEnd()
         End Using
+        objProcess.Dispose()
 
         System.Console.WriteLine(dataget)
         dataget = dataget.Trim()
@@ -321,6 +327,7 @@ Module Module1
         Using sOutput = objProcess.StandardOutput
             dataget = sOutput.ReadToEnd()
         End Using
+        objProcess.Dispose()
 
         System.Console.WriteLine(dataget)
         dataget = dataget.Trim()
@@ -355,6 +362,7 @@ Module Module1
         Using sOutput = objProcess.StandardOutput
             dataget = sOutput.ReadToEnd()
         End Using
+        objProcess.Dispose()
 
         System.Console.WriteLine(dataget)
         dataget = dataget.Trim()
@@ -395,6 +403,7 @@ Module Module1
         Using sOutput = objProcess.StandardOutput
             dataget = sOutput.ReadToEnd()
         End Using
+        objProcess.Dispose()
 
         System.Console.WriteLine(dataget)
         dataget = dataget.Trim()
@@ -420,6 +429,7 @@ Module Module1
         Using sOutput = objProcess.StandardOutput
             dataget = sOutput.ReadToEnd()
         End Using
+        objProcess.Dispose()
 
         System.Console.WriteLine(dataget)
         dataget = dataget.Trim()
@@ -456,7 +466,7 @@ Module Module1
             oWMIsearcher = New ManagementObjectSearcher("Select * From Win32_NetworkAdapter")
             loWMIobjects = oWMIsearcher.Get()
         Catch ex As Exception
-            Dim msg As String = ex.Message
+            System.Console.WriteLine("Error listing network adapters via WMI: " & ex.Message)
             Return False
         End Try
 
@@ -639,7 +649,7 @@ Module Module1
                     dataStream.Close()
 
                     ' Get the response.
-                    Dim dataresponse As WebResponse
+                    Dim dataresponse As WebResponse = Nothing
 
                     ' A failed response is only logged, and the loop goes on to the next MAC
                     ' address.
@@ -671,6 +681,10 @@ Module Module1
 
                     Catch ex As Exception
                         System.Console.WriteLine("request.GetResponse() Exception")
+                        ' An error status comes as a WebException that holds the response; it is
+                        ' closed, with its stream, as is one whose body failed to read.
+                        If TypeOf ex Is WebException AndAlso dataresponse Is Nothing Then dataresponse = CType(ex, WebException).Response
+                        If dataresponse IsNot Nothing Then dataresponse.Close()
                         dataStream.Close()
                         request = Nothing
                         ValueToUpdate = Nothing
