@@ -169,16 +169,16 @@ Module Module1
     End Sub
 
     ' gets the GFX_INFO()
-    Private Sub GetGFX_Info(ByRef sMB As String)
+    Private Sub GetGFX_Info(ByRef sGFX As String)
         If bIsWindows11OrNewer Then
-            GetGFX_Info_Win11(sMB)
+            GetGFX_Info_Win11(sGFX)
         Else
-            GetGFX_Info_Legacy(sMB)
+            GetGFX_Info_Legacy(sGFX)
         End If
     End Sub
 
     ' Windows 11+ version using PowerShell
-    Private Sub GetGFX_Info_Win11(ByRef sMB As String)
+    Private Sub GetGFX_Info_Win11(ByRef sGFX As String)
         Dim objProcess = New Process()
         Dim objStartInfo = New ProcessStartInfo("powershell.exe", "-Command ""Get-CimInstance Win32_VideoController | Select-Object Name | Format-Table -HideTableHeaders""")
         objStartInfo.UseShellExecute = False
@@ -204,11 +204,11 @@ Module Module1
             dataget = "{}"
         End If
 
-        sMB = dataget
+        sGFX = dataget
     End Sub
 
     ' Legacy version using WMIC for Windows 10 and earlier
-    Private Sub GetGFX_Info_Legacy(ByRef sMB As String)
+    Private Sub GetGFX_Info_Legacy(ByRef sGFX As String)
         Dim objProcess = New Process()
         Dim objStartInfo = New ProcessStartInfo("wmic.exe", "path win32_VideoController get name")
         objStartInfo.UseShellExecute = False
@@ -235,20 +235,20 @@ Module Module1
             dataget = "{}"
         End If
 
-        sMB = dataget
+        sGFX = dataget
     End Sub
 
     ' gets the CPU_INFO()
-    Private Sub GetCPU_Info(ByRef sMB As String)
+    Private Sub GetCPU_Info(ByRef sCPU As String)
         If bIsWindows11OrNewer Then
-            GetCPU_Info_Win11(sMB)
+            GetCPU_Info_Win11(sCPU)
         Else
-            GetCPU_Info_Legacy(sMB)
+            GetCPU_Info_Legacy(sCPU)
         End If
     End Sub
 
     ' Windows 11+ version using PowerShell
-    Private Sub GetCPU_Info_Win11(ByRef sMB As String)
+    Private Sub GetCPU_Info_Win11(ByRef sCPU As String)
         Dim objProcess = New Process()
         Dim objStartInfo = New ProcessStartInfo("powershell.exe", "-Command ""Get-CimInstance Win32_Processor | Select-Object Name | Format-Table -HideTableHeaders""")
         objStartInfo.UseShellExecute = False
@@ -272,11 +272,11 @@ Module Module1
             dataget = "{}"
         End If
 
-        sMB = dataget
+        sCPU = dataget
     End Sub
 
     ' Legacy version using WMIC for Windows 10 and earlier
-    Private Sub GetCPU_Info_Legacy(ByRef sMB As String)
+    Private Sub GetCPU_Info_Legacy(ByRef sCPU As String)
         Dim objProcess = New Process()
         Dim objStartInfo = New ProcessStartInfo("wmic.exe", "cpu get name")
         objStartInfo.UseShellExecute = False
@@ -301,7 +301,7 @@ Module Module1
             dataget = "{}"
         End If
 
-        sMB = dataget
+        sCPU = dataget
     End Sub
 
     ' Motherboard Info
